@@ -11,3 +11,8 @@ Public Class DisplayedFieldMapping
     Public Property DisplayText As String
     Public Property IsSelected As Boolean
 End Class
+
+Public Class SourceField
+    Public Property Name As String
+    Public Property IsSelected As Boolean
+End Class
