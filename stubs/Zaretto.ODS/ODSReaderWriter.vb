@@ -34,7 +34,6 @@ Public Class ODSReaderWriter
 
         For Each sheet As XElement In contentDocument.Descendants(TableNamespace + "table")
             Dim sheetTable As New DataTable(CStr(sheet.Attribute(TableNamespace + "name")))
-            Dim rows As New List(Of List(Of Object))()
             ' Empty rows are only counted until a row with text follows them, so trailing runs
             ' are never built.
             Dim pendingEmptyRows As Integer = 0
@@ -70,28 +69,21 @@ Public Class ODSReaderWriter
                     Continue For
                 End If
 
+                ' Columns added without a name or type are named Column1, Column2 and so on, and
+                ' hold strings. Rows already added, and rows shorter than the table, get DBNull.
+                While sheetTable.Columns.Count < cells.Count
+                    sheetTable.Columns.Add()
+                End While
+
                 For i As Integer = 1 To pendingEmptyRows
-                    rows.Add(New List(Of Object)())
+                    sheetTable.Rows.Add()
                 Next
 
                 pendingEmptyRows = 0
 
                 For i As Integer = 1 To rowRepeatCount
-                    rows.Add(cells)
+                    sheetTable.Rows.Add(cells.ToArray())
                 Next
-            Next
-
-            Dim columnCount As Integer = If(rows.Count = 0, 0, rows.Max(Function(row) row.Count))
-
-            ' Columns added without a name or type are named Column1, Column2 and so on, and hold
-            ' strings.
-            For i As Integer = 1 To columnCount
-                sheetTable.Columns.Add()
-            Next
-
-            ' A row shorter than the table is filled with DBNull.
-            For Each row As List(Of Object) In rows
-                sheetTable.Rows.Add(row.ToArray())
             Next
 
             spreadsheetData.Tables.Add(sheetTable)
