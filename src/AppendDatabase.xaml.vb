@@ -168,8 +168,10 @@ Public Class AppendDatabase
     End Function
 
     ''' <summary>
-    ''' Only the first record is taken as the heading row. Blank headings and ContactID are dropped.
-    ''' An empty file returns an empty list, which the caller reports as "No Fields Found".
+    ''' The heading row is the first record with at least two non-blank cells, the same rule as
+    ''' AppendDelimitedRecords, so a one-cell title row above it is skipped. Blank headings and
+    ''' ContactID are dropped. A file with no such row returns an empty list, which the caller
+    ''' reports as "No Fields Found".
     ''' </summary>
     Private Function ReadDelimitedFieldNames(filePath As String, delimiter As String) As List(Of String)
         Dim fields As New List(Of String)()
@@ -183,7 +185,17 @@ Public Class AppendDatabase
                 Return fields
             End If
 
-            Dim values As String() = parser.ReadFields()
+            Dim values As String() = Nothing
+
+            Do While Not parser.EndOfData
+                values = parser.ReadFields()
+
+                If values IsNot Nothing AndAlso values.Count(Function(value) Not String.IsNullOrWhiteSpace(value)) >= 2 Then
+                    Exit Do
+                End If
+
+                values = Nothing
+            Loop
 
             If values Is Nothing Then
                 Return fields
@@ -530,6 +542,18 @@ Public Class AppendDatabase
             Return
         End If
 
+        ' Choosing a destination or clearing the assigned fields removes every mapping while the
+        ' source path stays. Without this stop, each source row would be added as an empty contact.
+        If fieldMappings.Count = 0 Then
+            MessageBox.Show(
+                "No fields are assigned for the file you want to add." & vbCrLf & vbCrLf &
+                "Please select the file you want to add again, so that its fields can be assigned.",
+                "Field Mapping Required",
+                MessageBoxButton.OK,
+                MessageBoxImage.Information)
+            Return
+        End If
+
         ' The dialog defaults to No, so pressing Enter does not replace the file.
         If File.Exists(outputDatabase) Then
             Dim replaceAnswer = MessageBox.Show(
@@ -606,6 +630,10 @@ Public Class AppendDatabase
                 MessageBoxImage.Error)
         Finally
             If Not String.IsNullOrWhiteSpace(temporaryDatabasePath) AndAlso File.Exists(temporaryDatabasePath) Then
+                ' Pooled connections keep the temporary file open after they are disposed, which
+                ' would make the delete fail, so the pools are closed first.
+                SqliteConnection.ClearAllPools()
+
                 Try
                     File.Delete(temporaryDatabasePath)
                 Catch
