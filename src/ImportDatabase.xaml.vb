@@ -96,13 +96,40 @@ Public Class ImportDatabase
 
                 Case ".csv"
                     txtFileType.Text = "CSV File"
-                    Dim recordCount As Integer = CountDelimitedRecords(dialog.FileName, ",")
-                    txtRecordsFound.Text = recordCount.ToString()
+
+                    Try
+                        Dim recordCount As Integer = CountDelimitedRecords(dialog.FileName, ",")
+                        txtRecordsFound.Text = recordCount.ToString()
+                    Catch ex As Exception
+                        ' An unbalanced quote, or a file locked by another program, ends up here.
+                        txtRecordsFound.Text = "Unable to read"
+
+                        MessageBox.Show(
+                            "This file could not be read." &
+                            vbCrLf & vbCrLf & ex.Message,
+                            "Unable to Read File",
+                            MessageBoxButton.OK,
+                            MessageBoxImage.Information
+                        )
+                    End Try
 
                 Case ".tsv"
                     txtFileType.Text = "Tab-Separated File"
-                    Dim recordCount As Integer = CountDelimitedRecords(dialog.FileName, ControlChars.Tab)
-                    txtRecordsFound.Text = recordCount.ToString()
+
+                    Try
+                        Dim recordCount As Integer = CountDelimitedRecords(dialog.FileName, ControlChars.Tab)
+                        txtRecordsFound.Text = recordCount.ToString()
+                    Catch ex As Exception
+                        txtRecordsFound.Text = "Unable to read"
+
+                        MessageBox.Show(
+                            "This file could not be read." &
+                            vbCrLf & vbCrLf & ex.Message,
+                            "Unable to Read File",
+                            MessageBoxButton.OK,
+                            MessageBoxImage.Information
+                        )
+                    End Try
 
                 Case ".xlsx"
                     txtFileType.Text = "Microsoft Excel Workbook"
@@ -165,6 +192,19 @@ Public Class ImportDatabase
     End Sub
 
     Private Sub CreateDatabaseButton_Click(sender As Object, e As RoutedEventArgs)
+        ' Records are filled only through FieldMappings, so a source file with no assigned field
+        ' would import every record as a blank contact.
+        If FieldMappings.Count = 0 AndAlso
+           {".csv", ".tsv", ".xlsx", ".xls", ".ods", ".db"}.Contains(Path.GetExtension(SelectedFilePath).ToLowerInvariant()) Then
+            MessageBox.Show(
+                "Please assign at least one source field to a database field.",
+                "No Field Assigned",
+                MessageBoxButton.OK,
+                MessageBoxImage.Information
+            )
+            Return
+        End If
+
         Dim dialog As New Microsoft.Win32.SaveFileDialog With {
             .Title = "Create New Contacts Database",
             .Filter = "SQLite Database (*.db)|*.db",
@@ -178,31 +218,45 @@ Public Class ImportDatabase
         End If
 
         Dim newDatabasePath As String = dialog.FileName
-        ' An existing file is opened, not replaced. CREATE TABLE IF NOT EXISTS then leaves any
-        ' existing Contacts table in place, and the imported rows are added to it.
-        CreateNewContactsDatabase(newDatabasePath)
-
         Dim recordsImported As Integer = 0
-        ' The import follows the file chosen by Browse. With no file chosen, or an .odb file, no
-        ' branch matches, no rows are written, and the message still reports 0 records.
-        Dim extension As String = Path.GetExtension(SelectedFilePath).ToLowerInvariant()
 
-        Select Case extension
-            Case ".csv"
-                recordsImported = ImportDelimitedRecords(SelectedFilePath, newDatabasePath, ",")
+        ' A source or destination file that cannot be read stops the import with a message. Each
+        ' import runs in one transaction, so no record of a failed import is added.
+        Try
+            ' An existing file is opened, not replaced. CREATE TABLE IF NOT EXISTS then leaves any
+            ' existing Contacts table in place, and the imported rows are added to it.
+            CreateNewContactsDatabase(newDatabasePath)
 
-            Case ".tsv"
-                recordsImported = ImportDelimitedRecords(SelectedFilePath, newDatabasePath, ControlChars.Tab)
+            ' The import follows the file chosen by Browse. With no file chosen, or an .odb file, no
+            ' branch matches, no rows are written, and the message still reports 0 records.
+            Dim extension As String = Path.GetExtension(SelectedFilePath).ToLowerInvariant()
 
-            Case ".xlsx", ".xls"
-                recordsImported = ImportExcelRecords(SelectedFilePath, newDatabasePath)
+            Select Case extension
+                Case ".csv"
+                    recordsImported = ImportDelimitedRecords(SelectedFilePath, newDatabasePath, ",")
 
-            Case ".ods"
-                recordsImported = ImportOdsRecords(SelectedFilePath, newDatabasePath)
+                Case ".tsv"
+                    recordsImported = ImportDelimitedRecords(SelectedFilePath, newDatabasePath, ControlChars.Tab)
 
-            Case ".db"
-                recordsImported = ImportSQLiteRecords(SelectedFilePath, newDatabasePath)
-        End Select
+                Case ".xlsx", ".xls"
+                    recordsImported = ImportExcelRecords(SelectedFilePath, newDatabasePath)
+
+                Case ".ods"
+                    recordsImported = ImportOdsRecords(SelectedFilePath, newDatabasePath)
+
+                Case ".db"
+                    recordsImported = ImportSQLiteRecords(SelectedFilePath, newDatabasePath)
+            End Select
+        Catch ex As Exception
+            MessageBox.Show(
+                "The records could not be imported, and none were added." &
+                vbCrLf & vbCrLf & ex.Message,
+                "Import Failed",
+                MessageBoxButton.OK,
+                MessageBoxImage.Error
+            )
+            Return
+        End Try
 
         MessageBox.Show(
             "The new database was created successfully." &
@@ -780,8 +834,8 @@ Public Class ImportDatabase
             command.Parameters.AddWithValue("$" & fieldName, value)
         Next
 
-        ' With no explicit transaction, each row commits on its own. Rows written before a failure
-        ' stay in the database.
+        ' The command joins the import's transaction, which CreateCommand takes from the
+        ' connection. Rows written before a failure are rolled back with it.
         command.ExecuteNonQuery()
     End Sub
 
@@ -829,6 +883,7 @@ Public Class ImportDatabase
 
         Using connection As New SqliteConnection("Data Source=" & destinationDatabasePath)
             connection.Open()
+            Dim transaction As SqliteTransaction = connection.BeginTransaction()
 
             Using parser As New FileIO.TextFieldParser(sourceFilePath)
                 parser.TextFieldType = FileIO.FieldType.Delimited
@@ -920,6 +975,7 @@ Public Class ImportDatabase
                     recordsImported += 1
                 End While
             End Using
+            transaction.Commit()
         End Using
 
         Return recordsImported
@@ -935,6 +991,7 @@ Public Class ImportDatabase
 
         Using connection As New SqliteConnection("Data Source=" & destinationDatabasePath)
             connection.Open()
+            Dim transaction As SqliteTransaction = connection.BeginTransaction()
 
             Using stream As FileStream = File.Open(sourceFilePath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
                 Using reader = ExcelReaderFactory.CreateReader(stream)
@@ -1006,6 +1063,7 @@ Public Class ImportDatabase
                     End While
                 End Using
             End Using
+            transaction.Commit()
         End Using
 
         Return recordsImported
@@ -1026,6 +1084,7 @@ Public Class ImportDatabase
 
         Using connection As New SqliteConnection("Data Source=" & destinationDatabasePath)
             connection.Open()
+            Dim transaction As SqliteTransaction = connection.BeginTransaction()
 
             For Each row As DataRow In table.Rows
                 Dim nonEmptyValues As Integer = 0
@@ -1088,6 +1147,7 @@ Public Class ImportDatabase
                 InsertContactRecord(connection, mappedRecord)
                 recordsImported += 1
             Next
+            transaction.Commit()
         End Using
 
         Return recordsImported
@@ -1123,6 +1183,7 @@ Public Class ImportDatabase
             ' the destination file.
             Using destinationConnection As New SqliteConnection("Data Source=" & destinationDatabasePath)
                 destinationConnection.Open()
+                Dim transaction As SqliteTransaction = destinationConnection.BeginTransaction()
 
                 Dim selectCommand As SqliteCommand = sourceConnection.CreateCommand()
                 selectCommand.CommandText = "SELECT * FROM """ & sourceTableName & """;"
@@ -1149,6 +1210,7 @@ Public Class ImportDatabase
                         recordsImported += 1
                     End While
                 End Using
+                transaction.Commit()
             End Using
         End Using
 
