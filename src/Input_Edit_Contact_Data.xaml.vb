@@ -13,10 +13,27 @@ Public Class Input_Edit_Contact_Data
         If openDialog.ShowDialog() = True Then
             ' The path must be set first, because CreateContactsTable reads it from DatabaseState.
             ' CREATE TABLE IF NOT EXISTS leaves an existing table and its rows untouched.
+            Dim previousDatabasePath As String = DatabaseState.CurrentDatabasePath
             DatabaseState.CurrentDatabasePath = openDialog.FileName
 
-            ' Ensure the Contacts table exists
-            CreateContactsTable()
+            ' Ensure the Contacts table exists. A file that is not a SQLite database leaves the
+            ' previous database open.
+            Try
+                CreateContactsTable()
+            Catch ex As SqliteException
+                DatabaseState.CurrentDatabasePath = previousDatabasePath
+                MessageBox.Show("The selected file could not be opened as a contact database." & vbCrLf & vbCrLf & ex.Message,
+                                "Unable to Open Database",
+                                MessageBoxButton.OK,
+                                MessageBoxImage.Warning)
+                Exit Sub
+            End Try
+
+            ' A shown ID from a different database is cleared, so the next save inserts a new row
+            ' instead of overwriting the row with that ID here.
+            If Not String.Equals(previousDatabasePath, openDialog.FileName, StringComparison.OrdinalIgnoreCase) Then
+                ContactIDTextBox.Clear()
+            End If
 
             MessageBox.Show("You selected:" & vbCrLf & openDialog.FileName)
         End If
@@ -203,7 +220,9 @@ Public Class Input_Edit_Contact_Data
                     MessageBoxButton.OK,
                     MessageBoxImage.Information)
 
-        ' After a delete, the form shows the first remaining record.
+        ' After a delete, the form shows the first remaining record. The deleted ID is cleared
+        ' first, so with no record left the next save inserts a row instead of updating none.
+        ContactIDTextBox.Clear()
         LoadFirstContact()
 
     End Sub
