@@ -257,7 +257,16 @@ Public Class Output_Contact_Data
             End If
         End If
 
-        LoadAllContacts()
+        ' A file that is not a contact database is not kept, and the window closes as when no
+        ' database is chosen.
+        Try
+            LoadAllContacts()
+        Catch ex As Exception
+            DatabaseState.CurrentDatabasePath = ""
+            MessageBox.Show("The selected file could not be read as a contact database." & Environment.NewLine & Environment.NewLine & ex.Message,
+                            "Unable to Open Database", MessageBoxButton.OK, MessageBoxImage.Warning)
+            HomeButton_Click(Nothing, Nothing)
+        End Try
     End Sub
 
     ''' <summary>
@@ -336,9 +345,10 @@ Public Class Output_Contact_Data
         ' ===== PRINTABLE AREA INSIDE THE PAGE MARGINS =====
         Const pageMargin As Double = 96.0
         ' Pages are 816 by 1056 device-independent units, which is 8.5 by 11 inches at 96 per
-        ' inch, with a 96-unit (one inch) margin. The width is 816 - 2 x 96 = 648.
+        ' inch, with a 96-unit (one inch) margin. The width is 816 - 2 x 96 = 648, and the height
+        ' is 1056 - 2 x 96 = 864.
         Dim printableWidth As Double = 648.0
-        Dim printableHeight As Double = 888.0
+        Dim printableHeight As Double = 864.0
 
         ' ===== LOAD CONTACTS FROM THE CURRENTLY SELECTED DATABASE =====
         Using connection As New SqliteConnection("Data Source=" & DatabaseState.CurrentDatabasePath)
@@ -427,7 +437,7 @@ Public Class Output_Contact_Data
                         ' record would push the stacked height past printableHeight. The check
                         ' is skipped for the first record on a page, so an oversize record
                         ' still gets a page of its own and no page is ever left empty.
-                        ' Example: heights of 300, 300 and 300 give 600 + 300 = 900 > 888, so
+                        ' Example: heights of 300, 300 and 300 give 600 + 300 = 900 > 864, so
                         ' the third record starts page two.
                         If currentPageRecordCount >= 5 OrElse currentPageHeight + contactRecordHeight > printableHeight Then
                             Dim completedPageContent As New PageContent()
@@ -923,8 +933,17 @@ Public Class Output_Contact_Data
         If dialog.ShowDialog() = True Then
             ' A newly chosen database always reloads the full list, whatever radio button is
             ' selected. Cancelling the dialog keeps the current database and report.
+            Dim previousDatabasePath As String = DatabaseState.CurrentDatabasePath
             DatabaseState.CurrentDatabasePath = dialog.FileName
-            LoadAllContacts()
+
+            ' A file that is not a contact database leaves the current database in use.
+            Try
+                LoadAllContacts()
+            Catch ex As Exception
+                DatabaseState.CurrentDatabasePath = previousDatabasePath
+                MessageBox.Show("The selected file could not be read as a contact database." & Environment.NewLine & Environment.NewLine & ex.Message,
+                                "Unable to Open Database", MessageBoxButton.OK, MessageBoxImage.Warning)
+            End Try
         End If
     End Sub
 
