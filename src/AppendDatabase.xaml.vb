@@ -181,10 +181,6 @@ Public Class AppendDatabase
             parser.SetDelimiters(delimiter)
             parser.HasFieldsEnclosedInQuotes = True
 
-            If parser.EndOfData Then
-                Return fields
-            End If
-
             Dim values As String() = Nothing
 
             Do While Not parser.EndOfData
