@@ -452,11 +452,8 @@ Public Class AppendDatabase
             ' when the application had fewer fields.
             For Each destinationField As String In DestinationFields
 
-                ' The loop variable is copied into a local before the lambda captures it.
-                Dim fieldNameToCheck As String = destinationField
-
                 Dim fieldExists As Boolean = existingFields.Any(
-                    Function(existingField) String.Equals(existingField, fieldNameToCheck, StringComparison.OrdinalIgnoreCase))
+                    Function(existingField) String.Equals(existingField, destinationField, StringComparison.OrdinalIgnoreCase))
 
                 If Not fieldExists Then
                     Dim addFieldCommand As SqliteCommand = connection.CreateCommand()

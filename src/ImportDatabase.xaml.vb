@@ -1218,9 +1218,7 @@ Public Class ImportDatabase
     End Function
 
     Private Sub CreateNewContactsDatabase(databasePath As String)
-        Dim connectionString As String = "Data Source=" & databasePath
-
-        Using connection As New SqliteConnection(connectionString)
+        Using connection As New SqliteConnection("Data Source=" & databasePath)
             connection.Open()
 
             Dim command As SqliteCommand = connection.CreateCommand()

@@ -328,9 +328,7 @@ Public Class Input_Edit_Contact_Data
             Exit Sub
         End If
 
-        Dim connectionString = "Data Source=" & DatabaseState.CurrentDatabasePath
-
-        Using connection As New SqliteConnection(connectionString)
+        Using connection As New SqliteConnection("Data Source=" & DatabaseState.CurrentDatabasePath)
             connection.Open()
 
             Dim command = connection.CreateCommand()
