@@ -570,7 +570,7 @@ Public Class Output_Contact_Data
         leftColumn.Children.Add(FieldLabel("Company"))
         leftColumn.Children.Add(FieldValue(GetValue("Company")))
 
-        ' ===== SENDER ADDRESS =====
+        ' ===== ADDRESS =====
         Dim addressLines As New List(Of String)()
         ' Blank address lines are left out and the rest are joined one per line with no label.
         ' When all three are blank, nothing is added.
@@ -774,7 +774,7 @@ Public Class Output_Contact_Data
             addressLines.Add(GetValue("CityStateZip"))
         End If
 
-        Dim senderAddressText As String = String.Join(Environment.NewLine, addressLines)
+        Dim addressText As String = String.Join(Environment.NewLine, addressLines)
 
         ' ===== SINGLE LARGER PRINTABLE RECORD TABLE =====
         Dim recordTable As New Table() With {
@@ -811,11 +811,11 @@ Public Class Output_Contact_Data
         AddPrintField(basicInfoCell, "Role", GetValue("Role"))
         AddPrintField(basicInfoCell, "Company", GetValue("Company"))
 
-        If Not String.IsNullOrWhiteSpace(senderAddressText) Then
-            Dim senderAddressParagraph As New Paragraph(New Run(senderAddressText))
-            senderAddressParagraph.FontSize = 10
-            senderAddressParagraph.Margin = New Thickness(0, 0, 0, 7)
-            basicInfoCell.Blocks.Add(senderAddressParagraph)
+        If Not String.IsNullOrWhiteSpace(addressText) Then
+            Dim addressParagraph As New Paragraph(New Run(addressText))
+            addressParagraph.FontSize = 10
+            addressParagraph.Margin = New Thickness(0, 0, 0, 7)
+            basicInfoCell.Blocks.Add(addressParagraph)
         End If
 
         AddPrintField(basicInfoCell, "Contact ID", GetValue("ContactID"))
