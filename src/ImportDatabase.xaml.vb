@@ -192,10 +192,14 @@ Public Class ImportDatabase
     End Sub
 
     Private Sub CreateDatabaseButton_Click(sender As Object, e As RoutedEventArgs)
+        ' The import follows the file chosen by Browse. With no file chosen, or an .odb file, no
+        ' branch matches, no rows are written, and the message still reports 0 records.
+        Dim extension As String = Path.GetExtension(SelectedFilePath).ToLowerInvariant()
+
         ' Records are filled only through FieldMappings, so a source file with no assigned field
         ' would import every record as a blank contact.
         If FieldMappings.Count = 0 AndAlso
-           {".csv", ".tsv", ".xlsx", ".xls", ".ods", ".db"}.Contains(Path.GetExtension(SelectedFilePath).ToLowerInvariant()) Then
+           {".csv", ".tsv", ".xlsx", ".xls", ".ods", ".db"}.Contains(extension) Then
             MessageBox.Show(
                 "Please assign at least one source field to a database field.",
                 "No Field Assigned",
@@ -226,10 +230,6 @@ Public Class ImportDatabase
             ' An existing file is opened, not replaced. CREATE TABLE IF NOT EXISTS then leaves any
             ' existing Contacts table in place, and the imported rows are added to it.
             CreateNewContactsDatabase(newDatabasePath)
-
-            ' The import follows the file chosen by Browse. With no file chosen, or an .odb file, no
-            ' branch matches, no rows are written, and the message still reports 0 records.
-            Dim extension As String = Path.GetExtension(SelectedFilePath).ToLowerInvariant()
 
             Select Case extension
                 Case ".csv"
